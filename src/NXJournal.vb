@@ -10,7 +10,7 @@ Module NXJournal
         ' Used only as the tag suffix in the log. The open uses the internal database name on the
         ' next line.
         Dim ZusammProduktNr As String = "2240_4XX_003_999/00" 'Name der Hauptbaugruppe
-        Dim DisplPartName As String = "@DB@2240_4XX_003_999@00" 'Interner Part-Name der Hauptbaugruppe
+        Dim DisplPartName As String = "@DB/2240_4XX_003_999/00" 'Interner Part-Name der Hauptbaugruppe
         Dim workPart As NXOpen.Part
         Dim displayPart As NXOpen.Part
 
@@ -384,10 +384,10 @@ Module NXJournal
         lw.WriteLine("##PLMPerf12TimeEndSave_2240_4XX_003_200: " & Now.ToString)
 
         ' Change Displayed Part zu Unterhalbgruppe (Front Door) (mit Zeitstempel)
+        lw.WriteLine("##PLMPerf13TimeStartOpenSubAP7_2240_4XX_003_921/00: " & Now.ToString)
         status4 = theSession.Parts.SetActiveDisplay(part11, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus7)
 
-        ' The display has just been set back to 990 through part11 before 921 is displayed. No
-        ' start timestamp is written for this step.
+        ' The display has just been set back to 990 through part11 before 921 is displayed.
         Dim part13 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_921/00"), NXOpen.Part)
         Dim partLoadStatus13 As NXOpen.PartLoadStatus = Nothing
         Dim status13 As NXOpen.PartCollection.SdpsStatus = 0
