@@ -1,12 +1,13 @@
 ' Runs the built journal on copies of stubs/db and reads its log and the part files it saved.
 Public Module Journal
     Private ReadOnly Before As New DateTime(2000, 1, 1)
+    Public ReadOnly Shipped As String = Path.Combine(AppContext.BaseDirectory, "db")
 
     ''' <summary>A fresh copy of stubs/db whose files all date from before any run.</summary>
     Public Function NewDb() As String
         Dim db = Path.Combine(Path.GetTempPath(), "journal-db-" & Guid.NewGuid().ToString("N"))
-        For Each file In Directory.GetFiles(Path.Combine(AppContext.BaseDirectory, "db"), "*.txt", SearchOption.AllDirectories)
-            Dim copy = Path.Combine(db, Path.GetRelativePath(Path.Combine(AppContext.BaseDirectory, "db"), file))
+        For Each file In Directory.GetFiles(Shipped, "*.txt", SearchOption.AllDirectories)
+            Dim copy = Path.Combine(db, Path.GetRelativePath(Shipped, file))
             Directory.CreateDirectory(Path.GetDirectoryName(copy))
             IO.File.Copy(file, copy)
             IO.File.SetLastWriteTime(copy, Before)
@@ -62,11 +63,17 @@ End Module
 ''' second switches it back.</summary>
 Public Class SampleRuns
     Public ReadOnly Db As String = NewDb()
-    Public ReadOnly Log As String = Run(Db)
-    Public ReadOnly First As Dictionary(Of String, String()) = Saved()
-    Public ReadOnly Written As Dictionary(Of String, Boolean) = First.Keys.ToDictionary(Function(item) item, Function(item) Journal.Written(Db, item))
-    Public ReadOnly SecondLog As String = Run(Db)
-    Public ReadOnly Second As Dictionary(Of String, String()) = Saved()
+    Public ReadOnly Log As String
+    Public ReadOnly First, Second As Dictionary(Of String, String())
+    Public ReadOnly Written As Dictionary(Of String, Boolean)
+
+    Public Sub New()
+        Log = Run(Db)
+        First = Saved()
+        Written = First.Keys.ToDictionary(Function(item) item, Function(item) Journal.Written(Db, item))
+        Run(Db)
+        Second = Saved()
+    End Sub
 
     Private Function Saved() As Dictionary(Of String, String())
         Return {"999", "990", "980", "160", "100", "200", "921"}.ToDictionary(Function(item) item, Function(item) Lines(Db, item))
@@ -121,7 +128,7 @@ Public Class JournalTests
         Assert.Equal({"ALP2_160_ScrewSize=""M5 x 0.8""", "ALP3_160_ThreadDepth=11", "ALP3_160_PilotHoleDepth=14",
                       "ALP3_160_NoThreadLength=2.4", "ALP3_160_ScrewID=""16002806-0000045""", "ALP3_160_CounterDiameter=10",
                       "ALP3_160_CounterHoleDiameter=5.5", "ALP1_160_ScrewPos_X1=135"}, runs.First("160"))
-        Assert.Equal(IO.File.ReadAllLines(Path.Combine(AppContext.BaseDirectory, "db", "2240_4XX_003_160", "00.txt")), runs.Second("160"))
+        Assert.Equal(Lines(Shipped, "160"), runs.Second("160"))
     End Sub
 
     <Fact>
@@ -150,7 +157,7 @@ Public Class JournalTests
                 Assert.Contains("##PLMPerf" & line & "2240_4XX_003_" & item & ": ", runs.Log)
             Next
             Assert.True(runs.Written(item), item)
-            Assert.Equal(Lines(Path.Combine(AppContext.BaseDirectory, "db"), item), runs.First(item))
+            Assert.Equal(Lines(Shipped, item), runs.First(item))
         Next
     End Sub
 
@@ -162,7 +169,7 @@ Public Class JournalTests
             Function(line) line.Replace("M6 x 1.0", "M8 x 1.25").Replace("X1=130", "X1=130.0").Replace("ThreadDepth=13", "ThreadDepth=11")))
         IO.File.WriteAllLines(PartFile(db, "921"), {"ALP2_921_WeldShapeBase_F=2.25"})
         Run(db)
-        Assert.Equal(Lines(Path.Combine(AppContext.BaseDirectory, "db"), "160"), Lines(db, "160"))
+        Assert.Equal(Lines(Shipped, "160"), Lines(db, "160"))
         Assert.Equal({"ALP2_921_WeldShapeBase_F=2.2500"}, Lines(db, "921"))
     End Sub
 
