@@ -93,7 +93,8 @@ Public Class PartCollection
             If line.StartsWith("component ") Then
                 result.Children.Add(Read(line.Substring(10).Trim()))
             ElseIf line.Contains("=") Then
-                result.Expressions.Add(line.Substring(0, line.IndexOf("=")), line.Substring(line.IndexOf("=") + 1))
+                Dim nameAndValue = line.Split("="c, 2)
+                result.Expressions.Add(nameAndValue(0), nameAndValue(1))
             End If
         Next
         Return result
