@@ -55,6 +55,7 @@ Module NXJournal
 
         ' SelectComponent (load fully)
         lw.WriteLine("##PLMPerf1TimeStartSelectComponentLoadFully_" & ZusammProduktNr & ": " & Now.ToString)
+        t1.Restart()
         ' Fully loads the top assembly tree. The subassembly lookups by FindObject below depend on
         ' this load.
         BaugruppenStrukturErmitteln()
@@ -63,6 +64,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Zusammaufbau Produkt (mit Zeitstempel)
         lw.WriteLine("##PLMPerf2TimeStartOpenSubAP1_2240_4XX_003_990/00: " & Now.ToString)
+        t1.Restart()
         Dim markId2 As NXOpen.Session.UndoMarkId = 0
         markId2 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Change Displayed Part")
 
@@ -78,6 +80,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Zusammaufbau Produkt (mit Zeitstempel)
         lw.WriteLine("##PLMPerf3TimeStartOpenSubAP2_2240_4XX_003_980/00: " & Now.ToString)
+        t1.Restart()
         Dim markId3 As NXOpen.Session.UndoMarkId = 0
         markId3 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Change Displayed Part")
 
@@ -91,6 +94,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Zusammaufbau Produkt (mit Zeitstempel)
         lw.WriteLine("##PLMPerf4TimeStartOpenSubAP3_2240_4XX_003_160/00: " & Now.ToString)
+        t1.Restart()
         Dim markId4 As NXOpen.Session.UndoMarkId = 0
         markId4 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Change Displayed Part")
 
@@ -107,6 +111,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf4DurationOpenSubAP3_2240_4XX_003_160/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf4TimeEndOpenSubAP3_2240_4XX_003_160/00: " & Now.ToString)
         lw.WriteLine("##PLMPerf5TimeStartEditExpressionScrewsAndLength_2240_4XX_003_160/00: " & Now.ToString)
+        t1.Restart()
 
         ' Sets the modeling preference UpdatePending to False before the expressions are edited.
         theSession.Preferences.Modeling.UpdatePending = False
@@ -192,6 +197,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf5DurationEditExpressionScrewsAndLength_2240_4XX_003_160/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf5TimeEndEditExpressionScrewsAndLength_2240_4XX_003_160/00: " & Now.ToString)
         lw.WriteLine("##PLMPerf6TimeStartSave_2240_4XX_003_160: " & Now.ToString)
+        t1.Restart()
 
         Dim markId7 As NXOpen.Session.UndoMarkId = 0
         markId7 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Save")
@@ -226,6 +232,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Unterhalbgruppe (OSP 'gate' Scharnier) (mit Zeitstempel)
         lw.WriteLine("##PLMPerf7TimeStartOpenSubAP4_2240_4XX_003_100/00: " & Now.ToString)
+        t1.Restart()
 
         Dim part100 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_100/00"), NXOpen.Part)
         Dim partLoadStatus100 As NXOpen.PartLoadStatus = Nothing
@@ -239,6 +246,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf7DurationOpenSubAP4_2240_4XX_003_100/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf7TimeEndOpenSubAP4_2240_4XX_003_100/00: " & Now.ToString)
         lw.WriteLine("##PLMPerf8TimeStartEditExpressionGdimAndCaptNeck_2240_4XX_003_100/00: " & Now.ToString)
+        t1.Restart()
 
         Dim expression_ALP2_100_G_dim As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_100_G_dim")
         Dim expression_ALP2_100_CapturedNeck As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_100_CapturedNeck")
@@ -284,6 +292,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf8TimeEndEditExpressionGdimAndCaptNeck_2240_4XX_003_100/00: " & Now.ToString)
 
         lw.WriteLine("##PLMPerf9TimeStartSave_2240_4XX_003_100: " & Now.ToString)
+        t1.Restart()
 
         Dim markId13 As NXOpen.Session.UndoMarkId = 0
         markId13 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Save")
@@ -311,6 +320,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Unterhalbgruppe (Riegel) (mit Zeitstempel)
         lw.WriteLine("##PLMPerf10TimeStartOpenSubAP5_2240_4XX_003_200/00: " & Now.ToString)
+        t1.Restart()
 
         ' part11 is the 990 subassembly. It is shown first and then 200, so the time for both
         ' switches counts toward the PLMPerf10 entry. part11 and partLoadStatus7 are used again
@@ -330,6 +340,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf10DurationOpenSubAP5_2240_4XX_003_200/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf10TimeEndOpenSubAP5_2240_4XX_003_200/00: " & Now.ToString)
         lw.WriteLine("##PLMPerf11TimeStartEditExpressionSize_52_2240_4XX_003_200/00: " & Now.ToString)
+        t1.Restart()
 
         Dim expression_Size_52 As NXOpen.Expression = workPart.Expressions.FindObject("Size_52")
         Dim Size_52 As String = "Size_52"
@@ -353,11 +364,12 @@ Module NXJournal
         markId15 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Visible, "NX update")
         Dim nErrs3 As Integer
         nErrs3 = theSession.UpdateManager.DoUpdate(markId14)
-        theSession.DeleteUndoMark(markId14, "NX update")
+        theSession.DeleteUndoMark(markId15, "NX update")
 
         lw.WriteLine("##PLMPerf11DurationEditExpressionSize_52_2240_4XX_003_200/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf11TimeEndEditExpressionSize_52_2240_4XX_003_200/00: " & Now.ToString)
         lw.WriteLine("##PLMPerf12TimeStartSave_2240_4XX_003_200: " & Now.ToString)
+        t1.Restart()
 
         Dim markId16 As NXOpen.Session.UndoMarkId = 0
         markId16 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Save")
@@ -385,6 +397,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Unterhalbgruppe (Front Door) (mit Zeitstempel)
         lw.WriteLine("##PLMPerf13TimeStartOpenSubAP7_2240_4XX_003_921/00: " & Now.ToString)
+        t1.Restart()
         status4 = theSession.Parts.SetActiveDisplay(part11, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus7)
 
         ' The display has just been set back to 990 through part11 before 921 is displayed.
@@ -398,6 +411,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf13DurationOpenSubAP7_2240_4XX_003_921/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf13TimeEndOpenSubAP7_2240_4XX_003_921/00: " & Now.ToString)
         lw.WriteLine("##PLMPerf14TimeStartEditExpressionWeldShapeBase_F_2240_4XX_003_921/00: " & Now.ToString)
+        t1.Restart()
 
         Dim expression_ALP2_921_WeldShapeBase_F As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_921_WeldShapeBase_F")
         Dim ALP2_921_WeldShapeBase_F As String = "ALP2_921_WeldShapeBase_F"
@@ -415,7 +429,7 @@ Module NXJournal
         'Undo für den Update-Prozess setzen (MakeUpToDate):
         Dim markId18 As NXOpen.Session.UndoMarkId
         markId18 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Visible, "Make Up to Date")
-        theSession.UpdateManager.MakeUpToDate({expression_ALP2_921_WeldShapeBase_F}, markId16)
+        theSession.UpdateManager.MakeUpToDate({expression_ALP2_921_WeldShapeBase_F}, markId18)
         'Undo für den Update-Prozess setzen (NX-update):
         Dim markId19 As NXOpen.Session.UndoMarkId
         markId19 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Visible, "NX update")
@@ -427,6 +441,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf14TimeEndEditExpressionWeldShapeBase_F_2240_4XX_003_921/00: " & Now.ToString)
 
         lw.WriteLine("##PLMPerf15TimeStartSave_2240_4XX_003_921: " & Now.ToString)
+        t1.Restart()
 
         Dim markId20 As NXOpen.Session.UndoMarkId = 0
         markId20 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Save")
@@ -458,6 +473,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Zusammaufbau Produkt (mit Zeitstempel)
         lw.WriteLine("##PLMPerf16TimeStartSwitchAndUpdate_2240_4XX_003_980: " & Now.ToString)
+        t1.Restart()
 
         ' Redisplays 980 with the objects from its first switch, part2 and partLoadStatus3.
         status2 = theSession.Parts.SetActiveDisplay(part2, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus3)
@@ -473,6 +489,7 @@ Module NXJournal
 
         ' Save von Zusammaufbau Produkt (mit Zeitstempel)
         lw.WriteLine("##PLMPerf17TimeStartSave_2240_4XX_003_980: " & Now.ToString)
+        t1.Restart()
 
         Dim markId22 As NXOpen.Session.UndoMarkId = 0
         markId22 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Save")
@@ -504,6 +521,7 @@ Module NXJournal
 
         ' Change Displayed Part zu Zusammaufbau Produkt (mit Zeitstempel)
         lw.WriteLine("##PLMPerf16TimeStartSwitchAndUpdate_2240_4XX_003_990: " & Now.ToString)
+        t1.Restart()
 
         status4 = theSession.Parts.SetActiveDisplay(part11, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus7)
 
@@ -518,6 +536,7 @@ Module NXJournal
 
         ' Save von Zusammaufbau Produkt (mit Zeitstempel)
         lw.WriteLine("##PLMPerf17TimeStartSave_2240_4XX_003_990: " & Now.ToString)
+        t1.Restart()
 
         Dim markId25 As NXOpen.Session.UndoMarkId = 0
         markId25 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Save")
@@ -549,6 +568,7 @@ Module NXJournal
 
         ' Save & Close Top-level assembly (mit Zeitstempel)
         lw.WriteLine("##PLMPerf18TimeStartSaveCloseAllParts: " & Now.ToString)
+        t1.Restart()
 
         ' The top assembly is displayed last so that the save below writes it after all its
         ' subassemblies.

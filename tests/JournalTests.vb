@@ -44,17 +44,13 @@ Public Module Journal
     End Function
 
     ''' <summary>Every step has a start, a duration and an end line, in that order, and the
-    ''' durations, in seconds with a '.' as decimal point, never go down.</summary>
+    ''' durations are in seconds with a '.' as decimal point.</summary>
     Public Sub CheckSteps(ByVal log As String)
         Dim steps = Regex.Matches(log, "^##PLMPerf\d*(TimeStart|Duration|TimeEnd)[^:]*: (.+)$", RegexOptions.Multiline)
         Assert.Equal(String.Concat(Enumerable.Repeat("TimeStart Duration TimeEnd ", 21)),
                      String.Concat(steps.Select(Function(m) m.Groups(1).Value & " ")))
-        Dim last = 0.0
         For Each duration In steps.Where(Function(m) m.Groups(1).Value = "Duration")
-            Assert.Matches("^\d+\.\d+ sec$", duration.Groups(2).Value)
-            Dim seconds = Double.Parse(duration.Groups(2).Value.Split(" "c)(0), Globalization.CultureInfo.InvariantCulture)
-            Assert.True(seconds >= last, duration.Value)
-            last = seconds
+            Assert.Matches("^\d+(\.\d+)?(E-\d+)? sec$", duration.Groups(2).Value)
         Next
     End Sub
 End Module
@@ -181,13 +177,21 @@ Public Class JournalTests
     End Sub
 End Class
 
+''' <summary>The log, with the clock's time at each line written to it.</summary>
+Public Class TimedLog
+    Inherits StringWriter
+    Public ReadOnly Entries As New List(Of (Line As String, Time As Long))
+
+    Public Overrides Sub WriteLine(ByVal value As String)
+        Entries.Add((value, Stopwatch.GetTimestamp()))
+        MyBase.WriteLine(value)
+    End Sub
+End Class
+
 Public Class InSessionTests
     ' Runs the journal inside this process, as the CAD system's journal runner does, so that the
     ' session can be read afterwards.
-    <Fact>
-    Public Sub Job9_SavesTheTopAssemblyAndClosesEveryPart()
-        Dim db = NewDb()
-        Dim log As New StringWriter
+    Private Shared Sub RunInSession(ByVal db As String, ByVal log As TextWriter)
         Environment.SetEnvironmentVariable("PDM_DB_DIR", db)
         Dim standardOutput = Console.Out
         Console.SetOut(log)
@@ -196,6 +200,13 @@ Public Class InSessionTests
         Finally
             Console.SetOut(standardOutput)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub Job9_SavesTheTopAssemblyAndClosesEveryPart()
+        Dim db = NewDb()
+        Dim log As New StringWriter
+        RunInSession(db, log)
         For Each kind In {"TimeStart", "Duration", "TimeEnd"}
             Assert.Contains("##PLMPerf18" & kind & "SaveCloseAllParts: ", log.ToString())
         Next
@@ -204,5 +215,23 @@ Public Class InSessionTests
         Assert.Null(parts.Display)
         Assert.Null(parts.Work)
         Assert.ThrowsAny(Of Exception)(Function() parts.FindObject("@DB/2240_4XX_003_999/00"))
+    End Sub
+
+    ' A step's duration is its own time: no more than passed from its start line to its
+    ' duration line.
+    <Fact>
+    Public Sub Job10_EachDurationIsTheStepsOwnTime()
+        Dim log As New TimedLog
+        RunInSession(NewDb(), log)
+        Dim start = 0L
+        For Each entry In log.Entries
+            Dim duration = Regex.Match(entry.Line, "^##PLMPerf\d*Duration[^:]*: (\S+) sec$")
+            If Regex.IsMatch(entry.Line, "^##PLMPerf\d*TimeStart") Then
+                start = entry.Time
+            ElseIf duration.Success Then
+                Assert.True(Double.Parse(duration.Groups(1).Value, Globalization.CultureInfo.InvariantCulture) <=
+                            (entry.Time - start) / Stopwatch.Frequency, entry.Line)
+            End If
+        Next
     End Sub
 End Class
