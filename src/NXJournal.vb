@@ -120,9 +120,7 @@ Module NXJournal
         '     ALP2_160_ScrewSize M6x1: ls_id = 16002806-0000069
         '     ALP2_160_ScrewSize M5x0.8: ls_id = 16002806-0000045
         ' CounterHoleDiameter depending of screw type
-        Dim w As String = "ALP2_160_ScrewSize"
-        Dim ALP2_160_ScrewSize As String = "ALP2_160_ScrewSize"
-        Dim expression3 As NXOpen.Expression = workPart.Expressions.FindObject(ALP2_160_ScrewSize)
+        Dim expression3 As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_160_ScrewSize")
         Dim expression_ALP3_160_ThreadDepth As NXOpen.Expression = workPart.Expressions.FindObject("ALP3_160_ThreadDepth")
         Dim expression_ALP3_160_PilotHoleDepth As NXOpen.Expression = workPart.Expressions.FindObject("ALP3_160_PilotHoleDepth")
         Dim expression_ALP3_160_NoThreadLength As NXOpen.Expression = workPart.Expressions.FindObject("ALP3_160_NoThreadLength")
@@ -133,14 +131,9 @@ Module NXJournal
         ' written are millimetres.
         Dim unit1 As NXOpen.Unit = workPart.UnitCollection.FindObject("MilliMeter")
 
-        Dim expression4 As NXOpen.Expression
-        ' Same name as expression3, so the test reads the value that expression3 is about to
-        ' change.
-        expression4 = workPart.Expressions.FindObject(ALP2_160_ScrewSize)
-
         ' The test compares the exact expression text, quotes included. Any other value, such as
         ' an M8 or a different spacing, falls to the Else branch and becomes M6.
-        If expression4.RightHandSide = """M6 x 1.0""" Then
+        If expression3.RightHandSide = """M6 x 1.0""" Then
             ' Each branch sets the whole dependent group together: thread depth, pilot hole depth,
             ' unthreaded length, screw ID and the two counter diameters. A new screw size needs a
             ' complete set of all seven values, or the hole no longer matches the screw.
@@ -162,14 +155,11 @@ Module NXJournal
         End If
 
         ' Change ALP1_160_ScrewPos_X1 from 130 to 135 or from 135 to 130
-        w = "ALP1_160_ScrewPos_X1"
-        Dim ALP_Pos_X1 As NXOpen.Expression
-        Dim expression_ALP1_160_ScrewPos_X1 As NXOpen.Expression = workPart.Expressions.FindObject(w)
-        ALP_Pos_X1 = workPart.Expressions.FindObject(w)
+        Dim expression_ALP1_160_ScrewPos_X1 As NXOpen.Expression = workPart.Expressions.FindObject("ALP1_160_ScrewPos_X1")
 
         ' The test is on the exact text "130", so "130.0" or a formula also goes to the Else
         ' branch and is set to 130.
-        If ALP_Pos_X1.RightHandSide = "130" Then
+        If expression_ALP1_160_ScrewPos_X1.RightHandSide = "130" Then
             workPart.Expressions.EditExpressionWithUnits(expression_ALP1_160_ScrewPos_X1, unit1, "135")
         Else
             workPart.Expressions.EditExpressionWithUnits(expression_ALP1_160_ScrewPos_X1, unit1, "130")
@@ -251,26 +241,17 @@ Module NXJournal
         Dim expression_ALP2_100_G_dim As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_100_G_dim")
         Dim expression_ALP2_100_CapturedNeck As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_100_CapturedNeck")
 
-        Dim ALP2_100_G_dim As String = "ALP2_100_G_dim"
-        Dim ALP2_100_CapturedNeck As String = "ALP2_100_CapturedNeck"
-
-        Dim expression5 As NXOpen.Expression
-        expression5 = workPart.Expressions.FindObject(ALP2_100_G_dim)
-
         ' The exact text "1.9" switches to 1.7. Any other value, including 1.7, is set to 1.9, so
         ' repeated runs alternate between the two.
-        If expression5.RightHandSide = "1.9" Then
+        If expression_ALP2_100_G_dim.RightHandSide = "1.9" Then
             workPart.Expressions.EditExpressionWithUnits(expression_ALP2_100_G_dim, unit1, "1.7")
         Else
             workPart.Expressions.EditExpressionWithUnits(expression_ALP2_100_G_dim, unit1, "1.9")
         End If
 
-        Dim expression6 As NXOpen.Expression
-        expression6 = workPart.Expressions.FindObject(ALP2_100_CapturedNeck)
-
         ' String expressions hold their quotes in RightHandSide, so the comparison is against "No"
         ' including the quotes.
-        If expression6.RightHandSide = """No""" Then
+        If expression_ALP2_100_CapturedNeck.RightHandSide = """No""" Then
             workPart.Expressions.EditExpression(expression_ALP2_100_CapturedNeck, """Yes""")
         Else
             workPart.Expressions.EditExpression(expression_ALP2_100_CapturedNeck, """No""")
@@ -343,13 +324,9 @@ Module NXJournal
         t1.Restart()
 
         Dim expression_Size_52 As NXOpen.Expression = workPart.Expressions.FindObject("Size_52")
-        Dim Size_52 As String = "Size_52"
-
-        Dim expression7 As NXOpen.Expression
-        expression7 = workPart.Expressions.FindObject(Size_52)
 
         ' The exact text "12" switches to 16. Anything else becomes 12.
-        If expression7.RightHandSide = "12" Then
+        If expression_Size_52.RightHandSide = "12" Then
             workPart.Expressions.EditExpressionWithUnits(expression_Size_52, unit1, "16")
         Else workPart.Expressions.EditExpressionWithUnits(expression_Size_52, unit1, "12")
         End If
@@ -414,14 +391,10 @@ Module NXJournal
         t1.Restart()
 
         Dim expression_ALP2_921_WeldShapeBase_F As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_921_WeldShapeBase_F")
-        Dim ALP2_921_WeldShapeBase_F As String = "ALP2_921_WeldShapeBase_F"
-
-        Dim expression8 As NXOpen.Expression
-        expression8 = workPart.Expressions.FindObject(ALP2_921_WeldShapeBase_F)
 
         ' The match is on the exact four-decimal text "2.2500". A value stored as "2.25" goes to
         ' the Else branch and is written as 2.2500 again.
-        If expression8.RightHandSide = "2.2500" Then
+        If expression_ALP2_921_WeldShapeBase_F.RightHandSide = "2.2500" Then
             workPart.Expressions.EditExpressionWithUnits(expression_ALP2_921_WeldShapeBase_F, unit1, "2.2000")
         Else workPart.Expressions.EditExpressionWithUnits(expression_ALP2_921_WeldShapeBase_F, unit1, "2.2500")
         End If
