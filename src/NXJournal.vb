@@ -545,7 +545,7 @@ Module NXJournal
 
         ' The top assembly is displayed last so that the save below writes it after all its
         ' subassemblies.
-        Dim part12 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_999/00"), NXOpen.Part)
+        Dim part12 As NXOpen.Part = CType(theSession.Parts.FindObject(DisplPartName), NXOpen.Part)
         Dim partLoadStatus12 As NXOpen.PartLoadStatus = Nothing
         Dim status12 As NXOpen.PartCollection.SdpsStatus = 0
         status12 = theSession.Parts.SetActiveDisplay(part12, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus12)
