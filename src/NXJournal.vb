@@ -70,11 +70,11 @@ Module NXJournal
 
         ' FindObject looks up a part already in the session. The subassembly must have been
         ' brought in by the full load above.
-        Dim part1 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_990/00"), NXOpen.Part)
+        Dim part990 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_990/00"), NXOpen.Part)
 
-        Dim partLoadStatus2 As NXOpen.PartLoadStatus = Nothing
-        Dim status1 As NXOpen.PartCollection.SdpsStatus = 0
-        status1 = theSession.Parts.SetActiveDisplay(part1, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus2)
+        Dim partLoadStatus990 As NXOpen.PartLoadStatus = Nothing
+        Dim status990 As NXOpen.PartCollection.SdpsStatus = 0
+        status990 = theSession.Parts.SetActiveDisplay(part990, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus990)
         lw.WriteLine("##PLMPerf2DurationOpenSubAP1_2240_4XX_003_990/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf2TimeEndOpenSubAP1_2240_4XX_003_990/00: " & Now.ToString)
 
@@ -84,11 +84,11 @@ Module NXJournal
         Dim markId3 As NXOpen.Session.UndoMarkId = 0
         markId3 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Change Displayed Part")
 
-        Dim part2 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_980/00"), NXOpen.Part)
+        Dim part980 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_980/00"), NXOpen.Part)
 
-        Dim partLoadStatus3 As NXOpen.PartLoadStatus = Nothing
-        Dim status2 As NXOpen.PartCollection.SdpsStatus = 0
-        status2 = theSession.Parts.SetActiveDisplay(part2, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus3)
+        Dim partLoadStatus980 As NXOpen.PartLoadStatus = Nothing
+        Dim status980 As NXOpen.PartCollection.SdpsStatus = 0
+        status980 = theSession.Parts.SetActiveDisplay(part980, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus980)
         lw.WriteLine("##PLMPerf3DurationOpenSubAP2_2240_4XX_003_980/00: " + t1.Elapsed.TotalSeconds.ToString.Replace(",", ".") & " sec")
         lw.WriteLine("##PLMPerf3TimeEndOpenSubAP2_2240_4XX_003_980/00: " & Now.ToString)
 
@@ -98,11 +98,11 @@ Module NXJournal
         Dim markId4 As NXOpen.Session.UndoMarkId = 0
         markId4 = theSession.SetUndoMark(NXOpen.Session.MarkVisibility.Invisible, "Change Displayed Part")
 
-        Dim part3 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_160/00"), NXOpen.Part)
+        Dim part160 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_160/00"), NXOpen.Part)
 
-        Dim partLoadStatus4 As NXOpen.PartLoadStatus = Nothing
-        Dim status3 As NXOpen.PartCollection.SdpsStatus = 0
-        status3 = theSession.Parts.SetActiveDisplay(part3, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus4)
+        Dim partLoadStatus160 As NXOpen.PartLoadStatus = Nothing
+        Dim status160 As NXOpen.PartCollection.SdpsStatus = 0
+        status160 = theSession.Parts.SetActiveDisplay(part160, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus160)
 
         ' UseLast keeps the previous work-part choice after the display change. The expression
         ' lookups below run on this refreshed workPart, so this read must follow the switch.
@@ -303,13 +303,9 @@ Module NXJournal
         lw.WriteLine("##PLMPerf10TimeStartOpenSubAP5_2240_4XX_003_200/00: " & Now.ToString)
         t1.Restart()
 
-        ' part11 is the 990 subassembly. It is shown first and then 200, so the time for both
-        ' switches counts toward the PLMPerf10 entry. part11 and partLoadStatus7 are used again
-        ' later to return to 990.
-        Dim part11 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_990/00"), NXOpen.Part)
-        Dim partLoadStatus7 As NXOpen.PartLoadStatus = Nothing
-        Dim status4 As NXOpen.PartCollection.SdpsStatus = 0
-        status4 = theSession.Parts.SetActiveDisplay(part11, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus7)
+        ' The 990 subassembly is shown first and then 200, so the time for both switches counts
+        ' toward the PLMPerf10 entry.
+        status990 = theSession.Parts.SetActiveDisplay(part990, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus990)
 
         Dim part200 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_200/00"), NXOpen.Part)
         Dim partLoadStatus200 As NXOpen.PartLoadStatus = Nothing
@@ -375,13 +371,13 @@ Module NXJournal
         ' Change Displayed Part zu Unterhalbgruppe (Front Door) (mit Zeitstempel)
         lw.WriteLine("##PLMPerf13TimeStartOpenSubAP7_2240_4XX_003_921/00: " & Now.ToString)
         t1.Restart()
-        status4 = theSession.Parts.SetActiveDisplay(part11, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus7)
+        status990 = theSession.Parts.SetActiveDisplay(part990, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus990)
 
-        ' The display has just been set back to 990 through part11 before 921 is displayed.
-        Dim part13 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_921/00"), NXOpen.Part)
-        Dim partLoadStatus13 As NXOpen.PartLoadStatus = Nothing
-        Dim status13 As NXOpen.PartCollection.SdpsStatus = 0
-        status13 = theSession.Parts.SetActiveDisplay(part13, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus13)
+        ' The display has just been set back to 990 before 921 is displayed.
+        Dim part921 As NXOpen.Part = CType(theSession.Parts.FindObject("@DB/2240_4XX_003_921/00"), NXOpen.Part)
+        Dim partLoadStatus921 As NXOpen.PartLoadStatus = Nothing
+        Dim status921 As NXOpen.PartCollection.SdpsStatus = 0
+        status921 = theSession.Parts.SetActiveDisplay(part921, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus921)
 
         workPart = theSession.Parts.Work
         displayPart = theSession.Parts.Display
@@ -448,8 +444,8 @@ Module NXJournal
         lw.WriteLine("##PLMPerf16TimeStartSwitchAndUpdate_2240_4XX_003_980: " & Now.ToString)
         t1.Restart()
 
-        ' Redisplays 980 with the objects from its first switch, part2 and partLoadStatus3.
-        status2 = theSession.Parts.SetActiveDisplay(part2, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus3)
+        ' Redisplays 980 with the part and load status from its first switch.
+        status980 = theSession.Parts.SetActiveDisplay(part980, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus980)
 
         workPart = theSession.Parts.Work
         displayPart = theSession.Parts.Display
@@ -496,7 +492,7 @@ Module NXJournal
         lw.WriteLine("##PLMPerf16TimeStartSwitchAndUpdate_2240_4XX_003_990: " & Now.ToString)
         t1.Restart()
 
-        status4 = theSession.Parts.SetActiveDisplay(part11, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus7)
+        status990 = theSession.Parts.SetActiveDisplay(part990, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus990)
 
         workPart = theSession.Parts.Work
         displayPart = theSession.Parts.Display
@@ -545,10 +541,10 @@ Module NXJournal
 
         ' The top assembly is displayed last so that the save below writes it after all its
         ' subassemblies.
-        Dim part12 As NXOpen.Part = CType(theSession.Parts.FindObject(DisplPartName), NXOpen.Part)
-        Dim partLoadStatus12 As NXOpen.PartLoadStatus = Nothing
-        Dim status12 As NXOpen.PartCollection.SdpsStatus = 0
-        status12 = theSession.Parts.SetActiveDisplay(part12, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus12)
+        Dim part999 As NXOpen.Part = CType(theSession.Parts.FindObject(DisplPartName), NXOpen.Part)
+        Dim partLoadStatus999 As NXOpen.PartLoadStatus = Nothing
+        Dim status999 As NXOpen.PartCollection.SdpsStatus = 0
+        status999 = theSession.Parts.SetActiveDisplay(part999, NXOpen.DisplayPartOption.AllowAdditional, NXOpen.PartDisplayPartWorkPartOption.UseLast, partLoadStatus999)
 
 
         'Das Werk-Teil und das Anzeige-Teil abrufen:
