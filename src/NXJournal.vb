@@ -120,7 +120,7 @@ Module NXJournal
         '     ALP2_160_ScrewSize M6x1: ls_id = 16002806-0000069
         '     ALP2_160_ScrewSize M5x0.8: ls_id = 16002806-0000045
         ' CounterHoleDiameter depending of screw type
-        Dim expression3 As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_160_ScrewSize")
+        Dim expression_ALP2_160_ScrewSize As NXOpen.Expression = workPart.Expressions.FindObject("ALP2_160_ScrewSize")
         Dim expression_ALP3_160_ThreadDepth As NXOpen.Expression = workPart.Expressions.FindObject("ALP3_160_ThreadDepth")
         Dim expression_ALP3_160_PilotHoleDepth As NXOpen.Expression = workPart.Expressions.FindObject("ALP3_160_PilotHoleDepth")
         Dim expression_ALP3_160_NoThreadLength As NXOpen.Expression = workPart.Expressions.FindObject("ALP3_160_NoThreadLength")
@@ -133,11 +133,11 @@ Module NXJournal
 
         ' The test compares the exact expression text, quotes included. Any other value, such as
         ' an M8 or a different spacing, falls to the Else branch and becomes M6.
-        If expression3.RightHandSide = """M6 x 1.0""" Then
+        If expression_ALP2_160_ScrewSize.RightHandSide = """M6 x 1.0""" Then
             ' Each branch sets the whole dependent group together: thread depth, pilot hole depth,
             ' unthreaded length, screw ID and the two counter diameters. A new screw size needs a
             ' complete set of all seven values, or the hole no longer matches the screw.
-            workPart.Expressions.EditExpression(expression3, """M5 x 0.8""")
+            workPart.Expressions.EditExpression(expression_ALP2_160_ScrewSize, """M5 x 0.8""")
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_ThreadDepth, unit1, "11")
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_PilotHoleDepth, unit1, "14")
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_NoThreadLength, unit1, "2.4")
@@ -145,7 +145,7 @@ Module NXJournal
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_CounterDiameter, unit1, "10")
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_CounterHoleDiameter, unit1, "5.5")
         Else
-            workPart.Expressions.EditExpression(expression3, """M6 x 1.0""")
+            workPart.Expressions.EditExpression(expression_ALP2_160_ScrewSize, """M6 x 1.0""")
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_ThreadDepth, unit1, "13")
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_PilotHoleDepth, unit1, "17")
             workPart.Expressions.EditExpressionWithUnits(expression_ALP3_160_NoThreadLength, unit1, "3")
@@ -173,7 +173,7 @@ Module NXJournal
         theSession.UpdateManager.InterpartDelay = False
         ' Every expression edited above is in this list. An edit left out of the list is not part
         ' of this make-up-to-date.
-        theSession.UpdateManager.MakeUpToDate({expression3, expression_ALP3_160_PilotHoleDepth, expression_ALP3_160_ThreadDepth, expression_ALP3_160_NoThreadLength, expression_ALP3_160_ScrewID, expression_ALP3_160_CounterDiameter, expression_ALP3_160_CounterHoleDiameter, expression_ALP1_160_ScrewPos_X1}, markId5)
+        theSession.UpdateManager.MakeUpToDate({expression_ALP2_160_ScrewSize, expression_ALP3_160_PilotHoleDepth, expression_ALP3_160_ThreadDepth, expression_ALP3_160_NoThreadLength, expression_ALP3_160_ScrewID, expression_ALP3_160_CounterDiameter, expression_ALP3_160_CounterHoleDiameter, expression_ALP1_160_ScrewPos_X1}, markId5)
 
         'Undo für den Update-Prozess setzen (NX-update):
         Dim markId6 As NXOpen.Session.UndoMarkId
