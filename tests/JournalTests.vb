@@ -86,7 +86,7 @@ Public Class JournalTests
     End Sub
 
     <Fact>
-    Public Sub Job1_OpensTheTopAssemblyAndLogsItsLoad()
+    Public Sub OpensTheTopAssemblyAndLogsItsLoad()
         For Each line In {"##PLMPerfTimeStartLoad_2240_4XX_003_999/00: ",
                           "##PLMPerfLoadTopLevelAP_2240_4XX_003_999/00: 2240_4XX_003_999/00",
                           "##PLMPerf1DurationLoadTopLevelAP_2240_4XX_003_999/00: ",
@@ -98,7 +98,7 @@ Public Class JournalTests
     ' 160 sits three levels down, below 100, where only the recursion finds it; 980 is left with
     ' no components, so its redisplay has no root component.
     <Fact>
-    Public Sub Job2_LoadsTheStructureAtEveryDepth_AndLeavesAPartWithNoComponents()
+    Public Sub LoadsTheStructureAtEveryDepth_AndLeavesAPartWithNoComponents()
         Dim db = NewDb()
         IO.File.WriteAllLines(PartFile(db, "980"), Array.Empty(Of String)())
         IO.File.AppendAllLines(PartFile(db, "100"), {"component @DB/2240_4XX_003_160/00"})
@@ -109,7 +109,7 @@ Public Class JournalTests
     End Sub
 
     <Fact>
-    Public Sub Job3_SwitchesTheDisplayToEachSubassembly()
+    Public Sub SwitchesTheDisplayToEachSubassembly()
         For Each switch In {"2TimeStartOpenSubAP1_2240_4XX_003_990/00", "3TimeStartOpenSubAP2_2240_4XX_003_980/00",
                             "4TimeStartOpenSubAP3_2240_4XX_003_160/00", "7TimeStartOpenSubAP4_2240_4XX_003_100/00",
                             "10TimeStartOpenSubAP5_2240_4XX_003_200/00", "13TimeStartOpenSubAP7_2240_4XX_003_921/00"}
@@ -120,7 +120,7 @@ Public Class JournalTests
     End Sub
 
     <Fact>
-    Public Sub Job4_SwitchesTheScrewSizeGroupAndPosition()
+    Public Sub SwitchesTheScrewSizeGroupAndPosition()
         Assert.Equal({"ALP2_160_ScrewSize=""M5 x 0.8""", "ALP3_160_ThreadDepth=11", "ALP3_160_PilotHoleDepth=14",
                       "ALP3_160_NoThreadLength=2.4", "ALP3_160_ScrewID=""16002806-0000045""", "ALP3_160_CounterDiameter=10",
                       "ALP3_160_CounterHoleDiameter=5.5", "ALP1_160_ScrewPos_X1=135"}, runs.First("160"))
@@ -128,25 +128,25 @@ Public Class JournalTests
     End Sub
 
     <Fact>
-    Public Sub Job5_SwitchesGdimAndCapturedNeck()
+    Public Sub SwitchesGdimAndCapturedNeck()
         Assert.Equal({"ALP2_100_G_dim=1.7", "ALP2_100_CapturedNeck=""Yes"""}, runs.First("100"))
         Assert.Equal({"ALP2_100_G_dim=1.9", "ALP2_100_CapturedNeck=""No"""}, runs.Second("100"))
     End Sub
 
     <Fact>
-    Public Sub Job6_SwitchesSize52()
+    Public Sub SwitchesSize52()
         Assert.Equal({"Size_52=16"}, runs.First("200"))
         Assert.Equal({"Size_52=12"}, runs.Second("200"))
     End Sub
 
     <Fact>
-    Public Sub Job7_SwitchesWeldShapeBase()
+    Public Sub SwitchesWeldShapeBase()
         Assert.Equal({"ALP2_921_WeldShapeBase_F=2.2000"}, runs.First("921"))
         Assert.Equal({"ALP2_921_WeldShapeBase_F=2.2500"}, runs.Second("921"))
     End Sub
 
     <Fact>
-    Public Sub Job8_RedisplaysAndSaves980And990()
+    Public Sub RedisplaysAndSaves980And990()
         For Each item In {"980", "990"}
             For Each line In {"16TimeStartSwitchAndUpdate_", "16DurationSwitchAndUpdate_", "16TimeEndSwitchAndUpdate_",
                               "17TimeStartSave_", "17DurationSave_", "17TimeEndSave_"}
@@ -172,7 +172,7 @@ Public Class JournalTests
     <Theory>
     <InlineData("en_US.UTF-8")>
     <InlineData("de_DE.UTF-8")>
-    Public Sub Job10_LogsEveryStepWithDurationsInSeconds(ByVal lang As String)
+    Public Sub LogsEveryStepWithDurationsInSeconds(ByVal lang As String)
         CheckSteps(Run(NewDb(), lang))
     End Sub
 End Class
@@ -203,7 +203,7 @@ Public Class InSessionTests
     End Sub
 
     <Fact>
-    Public Sub Job9_SavesTheTopAssemblyAndClosesEveryPart()
+    Public Sub SavesTheTopAssemblyAndClosesEveryPart()
         Dim db = NewDb()
         Dim log As New StringWriter
         RunInSession(db, log)
@@ -220,7 +220,7 @@ Public Class InSessionTests
     ' A step's duration is its own time: no more than passed from its start line to its
     ' duration line.
     <Fact>
-    Public Sub Job10_EachDurationIsTheStepsOwnTime()
+    Public Sub EachDurationIsTheStepsOwnTime()
         Dim log As New TimedLog
         RunInSession(NewDb(), log)
         Dim start = 0L
